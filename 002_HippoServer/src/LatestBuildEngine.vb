@@ -39,6 +39,7 @@ Public Class LatestBuildEngine
             build.Number += 1
             reader.Close()
         Catch ex As Exception
+            If Not reader Is Nothing Then reader.Close()
             build = New LatestBuild()
             build.Number = 1
         End Try

@@ -180,6 +180,9 @@ Public Class RemoteControl
                 End If
             End With
             Return newBuild
+        Catch busy As ServerBusyException
+            ' Refused: the running build keeps its state.
+            Throw
         Catch err As Exception
             RaiseEvent Action(Me, New RemoteControlActionEventArgs("Unexpected error whil getting latest version and building: " + err.ToString()))
             SetServerState(Hippo.Shared.ServerState.Idle)

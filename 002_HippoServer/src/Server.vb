@@ -253,7 +253,7 @@ Public Class Server
                     sr.Close()
 
                     'Update the build
-                    If contents.IndexOf("<Assembly: AssemblyVersion") > 0 Then
+                    If contents.IndexOf("<Assembly: AssemblyVersion") >= 0 Then
                         ' The first CRLF after the attribute marks the end of its line. Only the
                         ' VB attribute form is searched for.
                         Dim j As Integer = contents.IndexOf(vbCrLf, contents.IndexOf("<Assembly: AssemblyVersion"))

@@ -24,7 +24,10 @@ Public Class RunningServer
         AddProject("Saved", "-c true", "a.txt", "a")
         AddProject("Activities", "-c true", "Lib/Changed.vb", "new", "Missing.vb", "missing", "Out.vb", "out", "Same.vb", "same")
         AddProject("Busy", "-c ""sleep 2""", "a.txt", "a")
-        AddProject("Stamp", "-c true", "Lib/AssemblyInfo.vb", "<Assembly: AssemblyVersion(""1.0.*"")>" & vbCrLf, "Other/AssemblyInfo.vb", assemblyInfo)
+        AddProject("Stamp", "-c true", "Lib/AssemblyInfo.vb", "<Assembly: AssemblyVersion(""1.0.*"")>" & vbCrLf, "Other/AssemblyInfo.vb", assemblyInfo, _
+         "Last/AssemblyInfo.vb", "Imports System.Reflection" & vbLf & "<Assembly: AssemblyVersion(""1.0.0.0"")>", _
+         "Unix/AssemblyInfo.vb", "<Assembly: AssemblyVersion(""1.0.0.0"")>" & vbLf & "<Assembly: AssemblyFileVersion(""2.0"")>" & vbLf, _
+         "Plain/AssemblyInfo.vb", "Imports System.Reflection" & vbCrLf)
 
         Dim writer As New StreamWriter(Path.Combine(ExeFolder, "projects.xml"))
         Call New XmlSerializer(GetType(ProjectConfiguration())).Serialize(writer, Projects.Values.ToArray())

@@ -120,6 +120,8 @@ Public Class ServerTests
         Dim stamped As String = "<Assembly: AssemblyVersion(""1.0." & number & """)>" & vbCrLf
         Assert.Equal(stamped, File.ReadAllText(_server.WorkingFile("Stamp", "Lib/AssemblyInfo.vb")))
         Assert.Equal(stamped, File.ReadAllText(_server.DatabaseFile("Stamp", "data/Stamp/Lib/AssemblyInfo.vb")))
+        Assert.Equal("Imports System.Reflection" & vbLf & "<Assembly: AssemblyVersion(""1.0.0." & number & """)>", File.ReadAllText(_server.DatabaseFile("Stamp", "data/Stamp/Last/AssemblyInfo.vb")))
+        Assert.Equal("<Assembly: AssemblyVersion(""1.0.0." & number & """)>" & vbLf & "<Assembly: AssemblyFileVersion(""2.0"")>" & vbLf, File.ReadAllText(_server.DatabaseFile("Stamp", "data/Stamp/Unix/AssemblyInfo.vb")))
         Assert.Equal(File.ReadAllText(_server.DatabaseFile("Stamp", "data/Stamp/Other/AssemblyInfo.vb")), File.ReadAllText(_server.WorkingFile("Stamp", "Other/AssemblyInfo.vb")))
         Assert.Contains("1.2.3.4", File.ReadAllText(_server.WorkingFile("Stamp", "Other/AssemblyInfo.vb")))
         Assert.Equal("$/Stamp/Other/AssemblyInfo.vb" & vbTab & "someone", File.ReadAllText(_server.DatabaseFile("Stamp", "checkouts.txt")).Trim())

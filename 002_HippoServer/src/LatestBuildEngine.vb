@@ -19,8 +19,12 @@ Public Class LatestBuildEngine
         Dim serverApplicationsFolder As String = Path.GetDirectoryName([Assembly].GetExecutingAssembly().Location)
 
         Dim reader As New StreamReader(serverApplicationsFolder & "\LatestBuild" & projectName & ".xml")
-        Dim build As LatestBuild = CType(serializer.Deserialize(reader), LatestBuild)
-        reader.Close()
+        Dim build As LatestBuild
+        Try
+            build = CType(serializer.Deserialize(reader), LatestBuild)
+        Finally
+            reader.Close()
+        End Try
         Return build
     End Function
 
@@ -48,8 +52,11 @@ Public Class LatestBuildEngine
         build.Date = Now
         ' The file is overwritten, so the number is saved before any build uses it.
         writer = New StreamWriter(serverApplicationsFolder & "\LatestBuild" & projectName & ".xml", False)
-        serializer.Serialize(writer, build)
-        writer.Close()
+        Try
+            serializer.Serialize(writer, build)
+        Finally
+            writer.Close()
+        End Try
         Return build
     End Function
 End Class

@@ -41,8 +41,11 @@ Public Class RemoteControl
             Dim info As BuildInfo
             Dim buildInfoReader As StreamReader = _
              New StreamReader(files)
-            info = CType(buildInfoSS.Deserialize(buildInfoReader), BuildInfo)
-            buildInfoReader.Close()
+            Try
+                info = CType(buildInfoSS.Deserialize(buildInfoReader), BuildInfo)
+            Finally
+                buildInfoReader.Close()
+            End Try
             _builds.Add(info)
             If _latestBuild Is Nothing Then
                 _latestBuild = info
@@ -71,15 +74,19 @@ Public Class RemoteControl
     Private _notifications As New ArrayList
     Public ReadOnly Property Notifications() As Notification() Implements IRemoteControl.Notifications
         Get
-            Return _notifications.ToArray(GetType(Notification))
+            SyncLock _notifications
+                Return _notifications.ToArray(GetType(Notification))
+            End SyncLock
         End Get
     End Property
     Private Sub CreateNotification(ByVal title As String, ByVal text As String, ByVal icon As Notification.IconStyleEnum)
-        _notificationNumber += 1
-        _notifications.Add(New Notification(_notificationNumber, title, text, icon))
-        If _notifications.Count > 100 Then
-            _notifications.RemoveAt(0)
-        End If
+        SyncLock _notifications
+            _notificationNumber += 1
+            _notifications.Add(New Notification(_notificationNumber, title, text, icon))
+            If _notifications.Count > 100 Then
+                _notifications.RemoveAt(0)
+            End If
+        End SyncLock
     End Sub
 
     Private _notificationNumber As Int64
@@ -164,8 +171,11 @@ Public Class RemoteControl
             Dim ss As New XmlSerializer(GetType(BuildInfo))
             Dim writer As StreamWriter = _
              New StreamWriter(exePath + "\BuildInfo" + ProjectName + Server.LatestBuild.Number.ToString() + ".xml")
-            ss.Serialize(writer, newBuild)
-            writer.Close()
+            Try
+                ss.Serialize(writer, newBuild)
+            Finally
+                writer.Close()
+            End Try
 
             SetServerState(Hippo.Shared.ServerState.Idle)
             With newBuild

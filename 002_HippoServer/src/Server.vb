@@ -254,9 +254,10 @@ Public Class Server
 
                     'Update the build
                     If contents.IndexOf("<Assembly: AssemblyVersion") >= 0 Then
-                        ' The first CRLF after the attribute marks the end of its line. Only the
-                        ' VB attribute form is searched for.
-                        Dim j As Integer = contents.IndexOf(vbCrLf, contents.IndexOf("<Assembly: AssemblyVersion"))
+                        ' The first line break after the attribute, or the file's end, marks the end
+                        ' of its line. Only the VB attribute form is searched for.
+                        Dim j As Integer = contents.IndexOf(vbLf, contents.IndexOf("<Assembly: AssemblyVersion"))
+                        If j < 0 Then j = contents.Length - 1
                         Dim i As Integer
                         For i = j To 0 Step -1
                             If (contents.Substring(i, 1) = ".") Then
@@ -276,6 +277,8 @@ Public Class Server
                                 Exit For
                             End If
                         Next
+                    Else
+                        item.Checkin("Checked in by SourceWatch for updating build number.", path & item.Name, 0)
                     End If
                 Else
                     item.Get(path & item.Name, 0)

@@ -80,9 +80,12 @@ Public Class Service
          GetType(ProjectConfiguration()))
         Dim projectFileReader As StreamReader = _
          New StreamReader(exePath + "\projects.xml")
-        Dim projectConfigurations As ProjectConfiguration() = _
-         CType(projectSs.Deserialize(projectFileReader), ProjectConfiguration())
-        projectFileReader.Close()
+        Dim projectConfigurations As ProjectConfiguration()
+        Try
+            projectConfigurations = CType(projectSs.Deserialize(projectFileReader), ProjectConfiguration())
+        Finally
+            projectFileReader.Close()
+        End Try
 
         ' Open the channel to which client applications will be bound.
         Dim channel As TcpChannel = New TcpChannel(8085)

@@ -31,16 +31,16 @@ Public Class RemoteControl
     Public Sub Initialize()
         Dim exePath As String = Path.GetDirectoryName( _
          Reflection.Assembly.GetExecutingAssembly().Location)
-        Dim files As String
+        Dim fileName As String
         _builds = New ArrayList
 
         ' Read the build info files and add to _builds.
         Dim buildInfoSS As New XmlSerializer(GetType(BuildInfo))
 
-        For Each files In Directory.GetFiles(exePath, "BuildInfo" + ProjectName + "*.xml")
+        For Each fileName In Directory.GetFiles(exePath, "BuildInfo" + ProjectName + "*.xml")
             Dim info As BuildInfo
             Dim buildInfoReader As StreamReader = _
-             New StreamReader(files)
+             New StreamReader(fileName)
             Try
                 info = CType(buildInfoSS.Deserialize(buildInfoReader), BuildInfo)
             Finally

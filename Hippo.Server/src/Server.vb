@@ -288,8 +288,7 @@ Public Class Server
             End If
         Else
             Dim subItem As VSSItem
-            ' Items(0) is the same call as Items(False) elsewhere.
-            For Each subItem In item.Items(0)
+            For Each subItem In item.Items(False)
                 GetItemsForBuild(subItem, path & item.Name & "\", changes, currentBuild)
             Next
         End If

@@ -5,7 +5,7 @@ Public Class Project
 #Region "PRIVATES"
 #Region "Private Members"
   ''' <summary>
-  ''' Class-level Dim is Private; starts as Nothing.
+  ''' The project's name.
   ''' </summary>
   Dim _name As String
 #End Region
